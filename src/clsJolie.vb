@@ -38,7 +38,7 @@ Public Class clsJolie
 			AutoIt.AutoItX.WinActivate(cClass, "")
 			' Gives the activation time to take effect before the active state is checked;
 			' WinActive returns 1 when the window is active.
-			Threading.Thread.Sleep(100)
+			System.Threading.Thread.Sleep(100)
 			If AutoIt.AutoItX.WinActive(cClass, "") = 1 Then Result = True
 
 		Catch ex As Exception
@@ -93,7 +93,7 @@ Public Class clsJolie
 
 						Catch ex As Exception
 						End Try
-						Threading.Thread.Sleep(100)
+						System.Threading.Thread.Sleep(100)
 					Next
 
 					If reader.Peek >= 0 Then

@@ -1,0 +1,15 @@
+Imports System.Windows
+
+Public Class clsError
+
+	''' <summary>
+	''' Shows the exception's message. MessageBox.Show runs its own message loop, so the worker
+	''' threads of clsUdp and clsWindowWatcher may call this too.
+	''' </summary>
+	Public Shared Sub ShowError(ex As Exception)
+
+		MessageBox.Show(ex.Message, My.Application.Info.ProductName, MessageBoxButton.OK, MessageBoxImage.Error)
+
+	End Sub
+
+End Class
