@@ -3,8 +3,8 @@ Imports System.Windows
 Public Class clsError
 
 	''' <summary>
-	''' Shows the exception's message. MessageBox.Show runs its own message loop, so the worker
-	''' threads of clsUdp and clsWindowWatcher may call this too.
+	''' Shows the exception's message. MessageBox.Show runs its own message loop, so a worker
+	''' thread such as clsUdp's may call this too.
 	''' </summary>
 	Public Shared Sub ShowError(ex As Exception)
 
