@@ -347,7 +347,7 @@ Partial Public Class MainWindow
                 m_IsDragging = False
                 ' Stores the right edge after a drag so later resizes keep the window anchored at
                 ' its new position.
-                clsSettings.RightEdge = CInt(Me.Left + Me.Width)
+                clsSettings.RightEdge = CInt(Me.Left + Me.ActualWidth)
             End If
         Catch ex As Exception
             clsError.ShowError(ex)

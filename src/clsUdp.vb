@@ -26,6 +26,7 @@ Public Class clsUdp
 	Public Sub StartListening()
 
 		Try
+			m_Done = False
 			m_bgw = New BackgroundWorker
 			m_bgw.WorkerReportsProgress = True
 			m_bgw.RunWorkerAsync()
@@ -40,22 +41,22 @@ Public Class clsUdp
 
 		Try
 			Dim ep As IPEndPoint = New IPEndPoint(IPAddress.Parse(clsSettings.IPAddress), clsSettings.UdpPortNum)
-			Dim us As UdpClient = New UdpClient
+			Using us As UdpClient = New UdpClient
 
-			us.Client.Bind(ep)
+				us.Client.Bind(ep)
 
-			Dim Remote As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
+				Dim Remote As IPEndPoint = New IPEndPoint(IPAddress.Any, 0)
 
-			Do While Not m_Done
-				Dim b() As Byte = us.Receive(Remote)
-				Dim msg As String = Encoding.UTF8.GetString(b, 0, b.Length)
-				' Datagrams starting with "HTTPJolie" are ignored; others are passed to
-				' ProgressChanged, which runs on the thread that started the worker.
-				If Not msg.StartsWith("HTTPJolie") Then
-					m_Message = msg
-					m_bgw.ReportProgress(0)
-				End If
-			Loop
+				Do While Not m_Done
+					Dim b() As Byte = us.Receive(Remote)
+					Dim msg As String = Encoding.UTF8.GetString(b, 0, b.Length)
+					' Datagrams starting with "HTTPJolie" are ignored; others are passed to
+					' ProgressChanged, which runs on the thread that started the worker.
+					If Not msg.StartsWith("HTTPJolie") Then
+						m_bgw.ReportProgress(0, msg)
+					End If
+				Loop
+			End Using
 
 		Catch ex As Exception
 			clsError.ShowError(ex)
@@ -66,6 +67,7 @@ Public Class clsUdp
 	Private Sub m_bgw_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles m_bgw.ProgressChanged
 
 		Try
+			m_Message = CStr(e.UserState)
 			' Determine the object.
 			If m_Message.Contains("DVDSelected") Then
 				' Split with no arguments splits on white space; the last token is the ID.

@@ -18,6 +18,7 @@ Public Class clsWindowWatcher
 
     Public Sub StartWatching()
 
+        m_Done = False
         m_Bgw = New BackgroundWorker
         m_Bgw.RunWorkerAsync()
         DebugMe("Started")
