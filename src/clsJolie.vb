@@ -76,7 +76,6 @@ Public Class clsJolie
 			Try
 				Dim writer As StreamWriter
 				Dim reader As StreamReader
-				Dim Data As String
 				Dim Count As Integer
 
 				writer = New StreamWriter(m_TcpClient.GetStream)
@@ -177,16 +176,16 @@ Public Class clsJolie
 		Dim Result As Boolean = False
 
 		Try
-			Dim clsJolie As New clsJolie
-			Dim Response As String = clsJolie.GetResponse("?cmd=""ping""&raw=""false""")
+			Dim Jolie As New clsJolie
+			Dim Response As String = Jolie.GetResponse("?cmd=""ping""&raw=""false""")
 
 			If Response <> String.Empty Then
-				Dim TcpReq As TCPResult = JsonConvert.DeserializeObject(Of TCPResult)(Response)
+				Dim Reply As TCPResult = JsonConvert.DeserializeObject(Of TCPResult)(Response)
 				' Throws if the reply has no parseable Version; that exception is caught below and
 				' Ping returns False.
-				Dim JolVersion As Version = Version.Parse(TcpReq.Version)
+				Dim JolVersion As Version = Version.Parse(Reply.Version)
 
-				Result = (TcpReq.Description = "OK")
+				Result = (Reply.Description = "OK")
 
 				If Result = True AndAlso JolVersion < MinReqVer Then
 					Dim Message As String
@@ -223,18 +222,18 @@ Public Class clsJolie
 	End Function
 
 	Public Sub SelectProfile(ID As String)
-		Dim TcpReq As TCPResult
+		Dim Reply As TCPResult
 
 		Try
 			Dim Request As String
 
 			Request = $"?cmd=""select""&pid=""{ID}"""
 
-			TcpReq = JsonConvert.DeserializeObject(Of TCPResult)(GetResponse(Request))
-			If TcpReq.Description = "OK" Then
+			Reply = JsonConvert.DeserializeObject(Of TCPResult)(GetResponse(Request))
+			If Reply.Description = "OK" Then
 				BringWindowToFront()
 			Else
-				MessageBox.Show(TcpReq.Description, My.Application.Info.ProductName, OK, MessageBoxImage.Exclamation)
+				MessageBox.Show(Reply.Description, My.Application.Info.ProductName, OK, MessageBoxImage.Exclamation)
 			End If
 
 		Catch ex As Exception
