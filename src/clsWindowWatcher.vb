@@ -39,16 +39,16 @@ Public Class clsWindowWatcher
 
     Private Sub m_Bgw_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles m_Bgw.DoWork
 
-        Dim ProfImageActive As Boolean
+        Dim ProfilerActive As Boolean
         Dim SelInfoWindowActive As Boolean
         Dim NeedsHiding As Boolean
         ' StopWatching only sets the flag, so the loop ends within one half-second pass.
         Do Until m_Done
 
-            ProfImageActive = AutoItX.WinActive(cClass, "") <> 0
+            ProfilerActive = AutoItX.WinActive(cClass, "") <> 0
             SelInfoWindowActive = AutoItX.WinActive("SelectedInfo", "") <> 0
             ' Hidden unless the manager window or a window titled SelectedInfo is active.
-            NeedsHiding = Not (ProfImageActive Or SelInfoWindowActive)
+            NeedsHiding = Not (ProfilerActive Or SelInfoWindowActive)
 
             ' IsHidden starts False, so the first report comes only when hiding is needed.
             If NeedsHiding <> IsHidden Then
