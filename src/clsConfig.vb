@@ -43,8 +43,8 @@ Public Class clsConfig
 			' start as True.
 			If bDefault = True Then
 				' Default view.
-				DataFields(19) = CBool(RegKey.GetValue("Year", "True"))
-				DataFields(8) = CBool(RegKey.GetValue("Year", "True"))
+				DataFields(winConfig.eDataFields.Year) = CBool(RegKey.GetValue("Year", "True"))
+				DataFields(winConfig.eDataFields.imdbRating) = CBool(RegKey.GetValue("Year", "True"))
 			End If
 
 		Catch ex As Exception
