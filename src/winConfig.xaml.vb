@@ -58,7 +58,7 @@ Partial Public Class winConfig
 
                 With CType(spRight.Children.Item(x), CheckBox)
 
-                    clsConfig.DataFields((x + 10)) = .IsChecked.Value
+                    clsConfig.DataFields(x + 10) = .IsChecked.Value
 
                 End With
 
